@@ -9,16 +9,11 @@ Imports Mellaria.SAF.SAFTypeLibNET
 
 Partial Public Module SAFServFunctions
 
-    Public Enum ReadMode
-        sBinary = 0
-        sString = 1
-    End Enum
-
     ''' <summary>
     ''' Real entries sit strictly between str_First and str_Last, so a new entry goes before
     ''' str_Last and str_Last is renumbered.
     ''' </summary>
-    Private Enum safStrings
+    Friend Enum safStrings
         str_First = 0
         str_askCertifyDocs = str_First + 1
         str_askCertifyBookings = str_First + 2

@@ -322,6 +322,12 @@ QueryIDToCode_Err:
         GetBankCode = BankCode
     End Function
 
+    Sub New()
+        ' Chr and Asc go through the ANSI code page, which .NET has only once the code-page
+        ' provider is registered.
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Function UTF8_Encode(ByVal inp As String) As String
         Dim encoded As String = ""    ' the return string
         Dim current As String = ""    ' current character (inp[i])

@@ -221,7 +221,7 @@ ErrorHandler:
 
             If CInt(rst.Field("C")) > 0 Then
                 If Not mAuto Then
-                    If CallBack.MsgBox(77, SStr(safStrings.str_AskCertifyBookingClosePeriod, SStr(SystemStr), CStr(Params.ParamsValue("CloseDate"))), SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbApplicationModal, "", "", 0) <> SAFMsgBoxResult.vbYes Then
+                    If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyBookings, SStr(SystemStr), CStr(Params.ParamsValue("CloseDate"))), SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbApplicationModal, "", "", 0) <> SAFMsgBoxResult.vbYes Then
                         Exit Function
                     End If
                 End If
@@ -276,7 +276,7 @@ ErrorHandler:
             If Not mAuto Then
                 ' In Ask mode the system name is passed empty, so the prompt does not name one
                 ' subsystem.
-                If CallBack.MsgBox(77, SStr(safStrings.str_AskCertifyClosePeriod, If(mAskAutoCertify, "", SStr(SystemStr)), CStr(Params.ParamsValue("CloseDate"))), SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbApplicationModal, "", "", 0) <> SAFMsgBoxResult.vbYes Then
+                If CallBack.MsgBox(77, SStr(safStrings.str_askCertifyDocs, If(mAskAutoCertify, "", SStr(SystemStr)), CStr(Params.ParamsValue("CloseDate"))), SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbApplicationModal, "", "", 0) <> SAFMsgBoxResult.vbYes Then
                     Exit Function
                 End If
             End If

@@ -115,14 +115,14 @@ Partial Public Module SAFServFunctions
             If UBound(ArrPct, 1) > 1 Then
 
                 For i = 0 To UBound(ArrPct, 1)
-                    If (lPos > pStart + i) And (lPos <= (pStart + Len(ArrPct(i)) + i)) Then
+                    If (lPos >= pStart + i) And (lPos < (pStart + Len(ArrPct(i)) + i)) Then
                         If ((i Mod 2) = 0) Or (i = UBound(ArrPct, 1)) Then
                             RetPos = lPos
                             Exit For
                         Else
                             ' The match fell inside a quoted piece, so the search restarts just
                             ' past that piece's closing quote.
-                            lPos = InStr(pStart + Len(ArrPct(i)) + 1, pOrigStr, pSearch, CompareMethod.Text)
+                            lPos = InStr(pStart + Len(ArrPct(i)) + i + 1, pOrigStr, pSearch, CompareMethod.Text)
                         End If
                     End If
                     pStart = pStart + Len(ArrPct(i))

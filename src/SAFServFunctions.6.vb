@@ -257,9 +257,9 @@ Err_Handler:
 
         ' Cents are 0 to 99 after rounding; a single digit is padded, so 5 cents give "05".
         If dMil > 9 Then
-            centNum = Format(dMil, "0")
+            centNum = Vb6Format(dMil, "0")
         Else
-            centNum = "0" & Format(dMil, "0")
+            centNum = "0" & Vb6Format(dMil, "0")
         End If
 
         If ConvLang = "ENG" Then

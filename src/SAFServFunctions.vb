@@ -27,7 +27,7 @@ Partial Public Module SAFServFunctions
     Private Sub LoadSAFStrings()
         ' The second dimension runs up to SAFPRODRUSSIAN, so that must be the highest language
         ' value used.
-        ReDim strArray(safStrings.SAFSTRINGS_MAX, SAFLanguageEnum.SAFPRODRUSSIAN)
+        ReDim strArray(safStrings.str_Last, SAFLanguageEnum.SAFPRODRUSSIAN)
 
         Map_Str(safStrings.str_askCertifyDocs, "Some %s documents before %s are not certified. Certify?", "Osa %s dokumente enne %s ei ole kinnitatud. Kas kinnitada?")
         Map_Str(safStrings.str_askCertifyBookings, "Some %s bookings before %s are not certified. Certify?", "Osa %s konteeringuid enne %s ei ole kinnitatud. Kas kinnitada?")
@@ -50,8 +50,8 @@ Partial Public Module SAFServFunctions
         Dim i, j As Integer
         Dim mStr = ""
 
-        ' Valid IDs run from 1 to SAFSTRINGS_MAX - 1. Any other ID gives an empty string.
-        If sID > 0 And sID < safStrings.SAFSTRINGS_MAX Then
+        ' Valid IDs run from 1 to str_Last - 1. Any other ID gives an empty string.
+        If sID > 0 And sID < safStrings.str_Last Then
             If SAFLang >= SAFLanguageEnum.SAFPRODENGLISH And SAFLang <= SAFLanguageEnum.SAFPRODRUSSIAN Then
                 mStr = strArray(sID, SAFLang)
             End If
@@ -91,11 +91,11 @@ Partial Public Module SAFServFunctions
     Public Function GetSAFTempPath() As String
         ' The folder is created once and reused by later calls.
         If (_SAFTempPath.Length = 0) Then
-            _SAFTempPath = Path.GetTempPath + "SAFTempPath_" + Vb6Format(Now, "dd_mm_yyyy") + "_" + Path.GetRandomFileName + "\"
+            _SAFTempPath = Path.GetTempPath + "SAFTempPath_" + Vb6Format(Now, "dd_mm_yyyy") + "_" + Path.GetRandomFileName + Path.DirectorySeparatorChar
             ' Random names can collide, so the loop retries until a name is unused. The path ends
             ' with a separator, so file names can be appended directly.
             While Directory.Exists(_SAFTempPath)
-                _SAFTempPath = Path.GetTempPath + "SAFTempPath_" + Vb6Format(Now, "dd_mm_yyyy") + "_" + Path.GetRandomFileName + "\"
+                _SAFTempPath = Path.GetTempPath + "SAFTempPath_" + Vb6Format(Now, "dd_mm_yyyy") + "_" + Path.GetRandomFileName + Path.DirectorySeparatorChar
             End While
             Directory.CreateDirectory(_SAFTempPath)
             ' If creation failed, the system temp folder is used instead, and ClearSAFTempPath
