@@ -421,6 +421,8 @@ Err2:
 
 
 65:                     lsExpression1 = lsFieldName & " in(" & lsIDsMasterList & ")"
+                        ' The master's IDs are used up here; IDListOnly lists the table's own IDs.
+                        lsIDsMasterList = ""
 66:                 End If
 
 67:                 If IDListOnly = True Then
