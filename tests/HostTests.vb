@@ -5,9 +5,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
 
 Public Class HostTests
-
-    Private ReadOnly mServer As New SAFServer
-    Private ReadOnly mConn As SAFConnect = mServer.Connect(1)
+    Inherits HostTest
 
     Private Function Count(SQL As String) As Integer
         Return CInt(mServer.Scalar(SQL))

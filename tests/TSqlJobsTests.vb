@@ -5,13 +5,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
 
 Public Class TSqlJobsTests
-
-    Private ReadOnly mServer As New SAFServer
-    Private ReadOnly mConn As SAFConnect = mServer.Connect(1)
-
-    Private Function Rows(SQL As String) As String
-        Return CStr(mServer.Scalar("SELECT group_concat(R, ';') FROM (" & SQL & ") AS T"))
-    End Function
+    Inherits HostTest
 
     Private Function AggrRec(Table As String, SourceID As Integer, TargetID As Integer) As (Done As Boolean, Params As SAFParams)
         Dim mParams As New SAFParams
