@@ -88,9 +88,10 @@ Namespace Mellaria.SAF.SAFHost
             Return mObject
         End Function
 
+        ' A SELECT runs as given; a table is read with the filter and the order.
         Private Function SelectText() As String
             Dim sSQL = mSource
-            If mTable = "" AndAlso (mFilter <> "" OrElse mOrder <> "") Then sSQL = "SELECT * FROM (" & SQLDialect.ToSQLite(mSource) & ")"
+            If mTable = "" Then Return sSQL
             If mFilter <> "" Then sSQL &= " WHERE " & mFilter
             If mOrder <> "" Then sSQL &= " ORDER BY " & mOrder
             Return sSQL
