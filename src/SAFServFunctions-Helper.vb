@@ -242,9 +242,9 @@ Partial Public Module SAFServFunctions
 
         Try
 
-            ' Non-string values that fail this comparison or the Boolean conversion end in the
-            ' Catch and give False.
-            If objVal Is Nothing OrElse objVal = "" Then
+            ' CStr lets Booleans and numbers pass the empty test; values that fail the Boolean
+            ' conversion end in the Catch and give False.
+            If objVal Is Nothing OrElse CStr(objVal) = "" Then
                 SAFCBool = False
             Else
                 SAFCBool = objVal

@@ -174,36 +174,36 @@ ErrorHandler:
             ' subsystems and the Booking step do not prompt again.
             Params.ParamsValue("AutoCertify") = "Ask"
             'Store
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "Store", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "Store", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 If Not ClosePeriod(Params) Then Exit Function
             End If
             'Bank
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "Bank", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "Bank", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 Params.ParamsValue("SystemName") = "Bank"
                 If Not ClosePeriod(Params) Then Exit Function
             End If
             'Purchase
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "Purchase", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "Purchase", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 Params.ParamsValue("SystemName") = "Purchase"
                 If Not ClosePeriod(Params) Then Exit Function
             End If
             'Sales
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "Sales", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "Sales", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 Params.ParamsValue("SystemName") = "Sales"
                 If Not ClosePeriod(Params) Then Exit Function
             End If
             'CA
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "CapitalAssets", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "CapitalAssets", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 Params.ParamsValue("SystemName") = "CapitalAssets"
                 If Not ClosePeriod(Params) Then Exit Function
             End If
             'BookingOrder
-            dateC = mSAFConnect.GetOption(0, "DateFixed", "BookingOrder", "", False)
+            dateC = mSAFConnect.GetOption(0, "DateFixed", "BookingOrder", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
                 Params.ParamsValue("SystemName") = "BookingOrder"
                 If Not ClosePeriod(Params) Then Exit Function

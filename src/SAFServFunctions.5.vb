@@ -398,7 +398,7 @@ GetBalanceDateerr:
             If Not mObject.EOF Then
 
             End If
-        ElseIf (PromptDate <> #12/30/1899#) AndAlso (PenaltyPercent <> 0) Then
+        ElseIf (PromptDate.ToOADate() <> 0) AndAlso (PenaltyPercent <> 0) Then
             If pDate > PromptDate Then
                 ' The percentage is charged per day late. For example, 1000 at 0.5 for 10 days
                 ' gives 10 * 5 = 50.

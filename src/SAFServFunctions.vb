@@ -120,6 +120,8 @@ Partial Public Module SAFServFunctions
                     EmptyFolder(_SAFTempPath)
                 End Try
             End If
+            ' The next GetSAFTempPath creates a new folder.
+            _SAFTempPath = ""
         End If
         ' Always returns True, whatever was left behind.
         Return True

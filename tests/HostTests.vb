@@ -29,7 +29,10 @@ Public Class HostTests
     <Fact>
     Public Sub ClosePeriod_CertifiesBeforeCloseDateAndFixesEverySubsystem()
         Dim mOut As New StringWriter
-        Assert.True(SAFServFunctions.Execute("ClosePeriod", ClosePeriodSetup("y", mOut)))
+        Dim mParams = ClosePeriodSetup("y", mOut)
+        ' A subsystem whose DateFixed was never set closes like the others.
+        mServer.Run("DELETE FROM SAFOption WHERE Category = 'DateFixed' AND Name = 'Sales'")
+        Assert.True(SAFServFunctions.Execute("ClosePeriod", mParams))
         Assert.Equal(2, Count("SELECT count(*) FROM GDocument WHERE IsCertified = 1 AND DealDate < '2024-02-01'"))
         Assert.Equal(0, Count("SELECT count(*) FROM GDocument WHERE IsCertified = 1 AND DealDate >= '2024-02-01'"))
         Assert.Equal(1, Count("SELECT count(*) FROM BBooking WHERE IsCertified = 1 AND DealDate = '2024-01-10T00:00:00'"))

@@ -44,6 +44,9 @@ Public Class SelfContainedTests
         Assert.False(SAFServFunctions.SAFCBool(""))
         Assert.False(SAFServFunctions.SAFCBool(Nothing))
         Assert.False(SAFServFunctions.SAFCBool("maybe"))
+        Assert.True(SAFServFunctions.SAFCBool(True))
+        Assert.True(SAFServFunctions.SAFCBool(1))
+        Assert.False(SAFServFunctions.SAFCBool(0))
     End Sub
 
     <Fact>
@@ -72,6 +75,9 @@ Public Class SelfContainedTests
         Assert.True(SAFServFunctions.ClearSAFTempPath())
         Assert.False(File.Exists(sPath & "a.txt"))
         Assert.False(Directory.Exists(sPath))
+        Assert.True(Directory.Exists(SAFServFunctions.GetSAFTempPath()))
+        Assert.True(SAFServFunctions.ClearSAFTempPath())
+        Assert.True(SAFServFunctions.ClearSAFTempPath())
 
         Dim sDir = Directory.CreateTempSubdirectory().FullName
         Directory.CreateDirectory(Path.Combine(sDir, "sub"))
@@ -156,6 +162,7 @@ Public Class SelfContainedTests
         Assert.Equal(50.0, SAFServFunctions.ComputePenalty(1000, #1/11/2024#, #1/1/2024#, 0.5))
         Assert.Equal(0.0, SAFServFunctions.ComputePenalty(1000, #1/1/2024#, #1/11/2024#, 0.5))
         Assert.Equal(0.0, SAFServFunctions.ComputePenalty(0, #1/11/2024#, #1/1/2024#, 0.5))
+        Assert.Equal(0.0, SAFServFunctions.ComputePenalty(2500, #3/20/2024#, PenaltyPercent:=0.1))
     End Sub
 
     <Fact>
