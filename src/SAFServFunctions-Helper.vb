@@ -68,12 +68,8 @@ Partial Public Module SAFServFunctions
             Dim I As Integer
 
             For I = 0 To keys.Length - 1
+                ' An intermediate node keeps no own value, so the getter gives Nothing for it.
                 aux = aux(keys(I))
-                If I < keys.Length - 1 Then
-                    If (aux.Item("")) Is Nothing Then
-                        aux("") = aux
-                    End If
-                End If
             Next
 
             If TypeOf Value Is String OrElse TypeOf Value Is Array Then

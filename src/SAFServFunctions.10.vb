@@ -391,7 +391,8 @@ QueryIDToCode_Err:
                 extra_bytes = extra_bytes - 1
                 unicode_value = unicode_value * 64 + (c And 63)
                 If extra_bytes = 1 Then
-                    strTemp.Append(ChrW(unicode_value))
+                    ' A four-byte sequence is above U+FFFF and becomes a surrogate pair.
+                    strTemp.Append(If(unicode_value > &HFFFF, Char.ConvertFromUtf32(unicode_value), ChrW(unicode_value)))
                 End If
             ElseIf c < 128 Then
                 strTemp.Append(c2)
@@ -435,8 +436,8 @@ QueryIDToCode_Err:
         Dim RegVal As Boolean
         RegVal = STR Like "[A-Z][A-Z][0-9][0-9]*"
 
-        ' Input with no run of two letters followed by two digits returns "".
-        RegVal = Regex.IsMatch(STR, "[a-zA-Z]{2}[0-9]{2}", RegexOptions.CultureInvariant)
+        ' Input that does not start with two letters followed by two digits returns "".
+        RegVal = Regex.IsMatch(STR, "^[a-zA-Z]{2}[0-9]{2}", RegexOptions.CultureInvariant)
 
         If RegVal = False Then
             Exit Function

@@ -170,9 +170,10 @@ ErrorHandler:
             ' SystemName must be set before each recursive call, because the nested ClosePeriod
             ' branches on it and fixes that subsystem's date.
             Params.ParamsValue("SystemName") = "Store"
-            ' In Ask mode the first subsystem that certifies sets AutoCertify to "Yes", so later
-            ' subsystems and the Booking step do not prompt again.
-            Params.ParamsValue("AutoCertify") = "Ask"
+            ' Unless AutoCertify is already "Yes", Ask mode is set: the first subsystem that
+            ' certifies sets AutoCertify to "Yes", so later subsystems and the Booking step do not
+            ' prompt again.
+            If Not mAuto Then Params.ParamsValue("AutoCertify") = "Ask"
             'Store
             dateC = mSAFConnect.GetOption(0, "DateFixed", "Store", 0, False)
             If dateC < CDate(Params.ParamsValue("CloseDate")).ToOADate Then
@@ -217,6 +218,7 @@ ErrorHandler:
             ' This re-reads AutoCertify because a recursive call may have changed it from "Ask" to
             ' "Yes".
             If CStr(Params.ParamsValue("AutoCertify")) = "Yes" Then mAuto = True
+            SystemStr = safStrings.str_systemAccounting
             rst = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM BBooking WHERE IsCertified=0 AND DealDate<" & SQLDate(Params.ParamsValue("CloseDate"), False, False), "", "", "", SAFRecordSetType.safStatic)
 
             If CInt(rst.Field("C")) > 0 Then

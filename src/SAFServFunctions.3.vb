@@ -122,7 +122,7 @@ Partial Public Module SAFServFunctions
                     "case when " & m_SelDate & " >= WA4.BeginDate AND (" & m_SelDate & " <= WA4.EndDate OR Year(WA4.EndDate) < 1900) then WA4.ID else 0 end AS ID_4, " & _
                     "case when " & m_SelDate & " >= WA5.BeginDate AND (" & m_SelDate & " <= WA5.EndDate OR Year(WA5.EndDate) < 1900) then WA5.ID else 0 end AS ID_5 " & _
                     "FROM GRPriceList WA1 LEFT JOIN GRPriceList WA2 ON WA1.IDFirst = WA2.ID LEFT JOIN GRPriceList WA3 ON WA2.IDFirst = WA3.ID LEFT JOIN GRPriceList WA4 ON WA3.IDFirst = WA4.ID LEFT JOIN GRPriceList WA5 ON WA4.IDFirst = WA5.ID " & _
-                    "WHERE " & m_IDGRPriceList & " In (WA1.ID, WA2.ID, WA3.ID, WA4.ID, WA5.ID)) WB " & _
+                    "WHERE " & m_IDGRPriceList & " In (WA1.ID)) WB " & _
                     "WHERE WA.IDGRArticle = " & pIDGRArticle & " " & _
                     "GROUP BY WA.IDGRArticle) B, (SELECT A1.ID AS ID_1, A2.ID AS ID_2, A3.ID AS ID_3, A4.ID AS ID_4, A5.ID AS ID_5 FROM GRPriceList A1 LEFT JOIN GRPriceList A2 ON A1.IDFirst = A2.ID LEFT JOIN GRPriceList A3 ON A2.IDFirst = A3.ID LEFT JOIN GRPriceList A4 ON A3.IDFirst = A4.ID LEFT JOIN GRPriceList A5 ON A4.IDFirst = A5.ID " & _
                     "WHERE " & m_IDGRPriceList & " In (A1.ID)) C " & _
@@ -382,6 +382,8 @@ L5:
                 mIDGRPriceListC = False
                 GoTo L0
             End If
+            ' No row of the chain is valid on pDate, so there is no price.
+            If mSAFObject3.EOF Then GoTo L6
 
             GetCompanyPrice = CDec(mSAFObject3.Field("Price"))
             ' The category discount is skipped for prices taken from IDGRPriceListC. The

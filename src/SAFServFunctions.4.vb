@@ -44,13 +44,13 @@ Partial Public Module SAFServFunctions
 				ObjType = .Attributes(ISAFObjectAttributeEnum.coTypeName)
 				
                 objTarget = .SAFConnect.Parent.InitObject(ObjType, "", "ID = " & TargetID)
-                If objTarget Is Nothing Then
+                ' A missing target stops here, before any source data is moved or deleted.
+                If objTarget Is Nothing OrElse objTarget.EOF Then
                     GoTo ErrorHandler
                 End If
 
                 ' May not be aggregated if different unit IDs (for Articles only)
                 If ObjType = "GRARTICLE" Then
-                    ' If the target is not found, the unit and quantity type checks are skipped.
                     If Not objTarget.EOF Then
                         If CInt(objTarget.Field("IDGRUnit")) <> CInt(.Field("IDGRUnit")) Then
                             ErrText = ErrText & " - " & .SAFConnect.Parent.Translate("Err_DiffUnits")
@@ -196,6 +196,8 @@ ErrorHandler:
 		
 		If ErrText <> "" Then
 			Params.ParamsValue("ErrText") = ErrText
+			' A failed statement skipped the drop above; the table would block a later run.
+			If TmpTableName Like "TmpDBalanceStore*" Then obj.SAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & TmpTableName & "', N'U') IS NOT NULL DROP TABLE " & TmpTableName)
 		End If
         objTarget = Nothing
         Exit Function

@@ -466,7 +466,7 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' Returns an empty string when no part parses.
+    ''' Returns "0", an ID no record has, when no part parses, so the IN list stays valid.
     ''' </summary>
     Private Function SafeIDList(IDText As String) As String
         Dim sResult As String = ""
@@ -481,6 +481,6 @@ L0:
             End If
         Next
 
-        Return sResult
+        Return If(sResult = "", "0", sResult)
     End Function
 End Module

@@ -220,11 +220,12 @@ Partial Public Module SAFServFunctions
 
 27:             CheckUniqueFields = .SAFConnect.Parent.Translate("Code", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH) & " (" & CStr(.Field("Code")) & ") - " & .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH)
 
-28:         ElseIf CStr(ReqObj.Field("DXCode")) = CStr(.Field("DXCode")) Then
+            ' DXCode and SAFIndex are compared only when they are in the select list.
+28:         ElseIf InStr(sFields, ", DXCode") > 0 AndAlso CStr(ReqObj.Field("DXCode")) = CStr(.Field("DXCode")) Then
 
 29:             CheckUniqueFields = .SAFConnect.Parent.Translate("DXCode", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH) & " (" & CStr(.Field("DXCode")) & ") - " & .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH)
 
-30:         ElseIf CStr(ReqObj.Field("SAFIndex")) = CStr(.Field("SAFIndex")) Then
+30:         ElseIf InStr(sFields, ", SAFIndex") > 0 AndAlso CStr(ReqObj.Field("SAFIndex")) = CStr(.Field("SAFIndex")) Then
 
 31:             CheckUniqueFields = .SAFConnect.Parent.Translate("SAFIndex", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH) & " (" & CStr(.Field("SAFIndex")) & ") - " & .SAFConnect.Parent.Translate("Err_MustBeUnique", SAFLanguageEnum.SAFLANG_PORTUGUESE, SAFLanguageEnum.SAFLANG_ENGLISH)
 
@@ -290,8 +291,9 @@ Err2:
     ''' <summary>
     ''' Builds the current user's record filter from the first active safurights row for the table's
     ''' security object and category. The result is empty when rights are not checked, when the
-    ''' table has no category, when no active right row exists, when the condition is blank, or on
-    ''' error. ExclusiveFilter is only ever set to True, so it must come in as False.
+    ''' table has no category, when no active right row exists, or when the condition is blank. An
+    ''' error gives a filter that no record passes. ExclusiveFilter is only ever set to True, so it
+    ''' must come in as False.
     ''' </summary>
     Public Function GetTableFilter(ByVal SAFConnect As ISAFConnect, ByVal SAFType As String, Optional ByVal IDListOnly As Boolean = False, Optional ByVal Alias_Renamed As String = "", Optional ByVal SubSelect As Boolean = False, Optional ByRef ExclusiveFilter As Boolean = False) As String
         ' ci is shared by both ID loops and must be zero before the second one starts.
@@ -420,7 +422,8 @@ Err2:
 64:                     End If
 
 
-65:                     lsExpression1 = lsFieldName & " in(" & lsIDsMasterList & ")"
+                        ' With no master row the list is NULL, which no ID matches.
+65:                     lsExpression1 = lsFieldName & " in(" & If(lsIDsMasterList = "", "NULL", lsIDsMasterList) & ")"
                         ' The master's IDs are used up here; IDListOnly lists the table's own IDs.
                         lsIDsMasterList = ""
 66:                 End If
@@ -441,7 +444,8 @@ Err2:
 80:                     If Len(lsIDsMasterList) > 0 Then
 81:                         lsIDsMasterList = Mid(lsIDsMasterList, 2)
 82:                     End If
-83:                     lsExpression1 = lsIDsMasterList
+                        ' No permitted row gives "0", an ID no record has, not the empty "no restriction".
+83:                     lsExpression1 = If(lsIDsMasterList = "", "0", lsIDsMasterList)
 84:                 Else
 85:                     If SubSelect = True Then
 86:                         lsExpression1 = Replace(lsExpression1, "#.", "")
@@ -473,6 +477,8 @@ Err2:
 ' The normal path also reaches this point. An EXCL rule never yields an empty filter; "0" is
 ' returned instead.
 Err0:
+        ' After an error no record passes: "0" as an ID list, "1=0" as a condition.
+        If Err.Number <> 0 Then GetTableFilter = If(IDListOnly Or SubSelect, "0", "1=0")
 105:    If GetTableFilter = "" AndAlso ExclusiveFilter Then
 106:        GetTableFilter = "0"
 107:    End If

@@ -44,7 +44,7 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub ClosePeriod_NoAnswerOrReservedDocumentStops()
+    Public Sub ClosePeriod_NoAnswerOrReservedDocumentStopsAutoCertifyDoesNotAsk()
         Dim mOut As New StringWriter
         Dim mParams = ClosePeriodSetup("n", mOut)
         Assert.False(SAFServFunctions.Execute("ClosePeriod", mParams))
@@ -55,6 +55,14 @@ Public Class HostTests
         Assert.False(SAFServFunctions.Execute("ClosePeriod", mParams))
         Assert.Contains("There are reserved documents in this period!", mOut.ToString())
         Assert.Equal(0, Count("SELECT count(*) FROM GDocument WHERE IsCertified = 1"))
+
+        ' AutoCertify "Yes" certifies without asking, so the "n" answer is never read.
+        mServer.Run("UPDATE GDocument SET DealState = ''")
+        mOut = New StringWriter
+        mParams = ClosePeriodSetup("n", mOut)
+        mParams.ParamsValue("AutoCertify") = "Yes"
+        Assert.True(SAFServFunctions.Execute("ClosePeriod", mParams))
+        Assert.DoesNotContain("Certify?", mOut.ToString())
     End Sub
 
     <Fact>
@@ -143,7 +151,8 @@ Public Class HostTests
         mServer.Run("INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (10, 0, '2020-01-01T00:00:00'), (11, 10, '2020-01-01T00:00:00'), (12, 0, '2030-01-01T00:00:00')")
         mServer.Run("INSERT INTO GRPriceListRel (IDGRPriceList, IDGRArticle, Price, BeginDate, EndDate) VALUES (10, 1, 150, '2020-01-01T00:00:00', '2021-01-01T00:00:00'), (10, 1, 200, '2021-01-02T00:00:00', '1899-12-30T00:00:00'), (12, 1, 300, '2020-01-01T00:00:00', '1899-12-30T00:00:00')")
         mServer.Run("INSERT INTO GRPriceCatRel (IDGRPriceList, IDGRArticlePriceCat, IDGRCompanyPriceCat, PriceCut) VALUES (10, 7, 5, -10)")
-        mServer.Run("INSERT INTO GRCompany (ID, IDGRPriceList, IDGRCompanyPriceCat) VALUES (1, 10, 0), (2, 11, 0), (3, 10, 5), (4, 0, 5), (5, 0, 0), (6, 12, 0)")
+        mServer.Run("INSERT INTO GRPriceList (ID, IDFirst, BeginDate) VALUES (13, 0, '2020-01-01T00:00:00')")
+        mServer.Run("INSERT INTO GRCompany (ID, IDGRPriceList, IDGRCompanyPriceCat) VALUES (1, 10, 0), (2, 11, 0), (3, 10, 5), (4, 0, 5), (5, 0, 0), (6, 12, 0), (7, 13, 5)")
         Assert.Equal(200D, SAFServFunctions.GetCompanyPrice(mConn, 1, 1, #6/1/2024#))
         Assert.Equal(150D, SAFServFunctions.GetCompanyPrice(mConn, 1, 1, #6/1/2020#))
         Assert.Equal(200D, SAFServFunctions.GetCompanyPrice(mConn, 1, 2, #6/1/2024#))
@@ -151,6 +160,8 @@ Public Class HostTests
         Assert.Equal(180D, SAFServFunctions.GetCompanyPrice(mConn, 1, 4, #6/1/2024#))
         Assert.Equal(0D, SAFServFunctions.GetCompanyPrice(mConn, 1, 5, #6/1/2024#))
         Assert.Equal(0D, SAFServFunctions.GetCompanyPrice(mConn, 1, 6, #6/1/2024#))
+        ' A valid list with no price row for the article gives no price.
+        Assert.Equal(0D, SAFServFunctions.GetCompanyPrice(mConn, 1, 7, #6/1/2024#))
     End Sub
 
     <Fact>
@@ -203,6 +214,7 @@ Public Class HostTests
         SAFServFunctions.ParamsValue(mParams, "A", "B") = 5
         SAFServFunctions.ParamsValue(mParams, "A", "C") = "x"
         Assert.Equal(5, SAFServFunctions.ParamsValue(mParams, "A", "B"))
+        Assert.Null(SAFServFunctions.ParamsValue(mParams, "A"))
         Assert.Equal(5, mParams.ParamsValue("a", "b"))
         Assert.Equal(2, SAFServFunctions.ParamsCount(mParams, "A"))
         Assert.Equal("x", CStr(SAFServFunctions.ParamsObject(mParams, "A").ParamsValue("C")))

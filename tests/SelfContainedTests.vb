@@ -222,6 +222,8 @@ Public Class SelfContainedTests
         Dim sEncoded = SAFServFunctions.UTF8_Encode("aé€")
         Assert.Equal("a" & Chr(&HC3) & Chr(&HA9) & Chr(&HE2) & Chr(&H82) & Chr(&HAC), sEncoded)
         Assert.Equal("aé€", SAFServFunctions.UTF8_Decode(sEncoded))
+        ' F0 9F 98 80 is U+1F600, a surrogate pair in .NET.
+        Assert.Equal(Char.ConvertFromUtf32(&H1F600), SAFServFunctions.UTF8_Decode(Chr(&HF0) & Chr(&H9F) & Chr(&H98) & Chr(&H80)))
     End Sub
 
     <Fact>

@@ -34,6 +34,10 @@ Public Class TSqlJobsTests
         Assert.Equal(2, mServer.Operations(1).Params.ParamsValue("FieldValue"))
         Assert.Equal(2, mServer.Operations(2).Params.ParamsValue("ID", "1"))
 
+        ' A target that does not exist fails before any balance row moves.
+        Assert.False(AggrRec("GRArticle", 2, 99).Done)
+        Assert.Equal(2, CInt(mServer.Scalar("SELECT count(*) FROM DBalanceStore WHERE IDGRArticle = 2")))
+
         ' Different units are refused; equal IDs do nothing; a zero target fails.
         Dim mResult = AggrRec("GRArticle", 2, 3)
         Assert.False(mResult.Done)
@@ -82,6 +86,11 @@ Public Class TSqlJobsTests
         Assert.Equal(4, lUnit)
         Assert.Equal(40.0, SAFServFunctions.CountCost(mConn, 2, 1, 7, pIDGRPriceListUnit:=lUnit))
         Assert.Equal(5, lUnit)
+        ' A list that links to the store's list through IDFirst is not part of the store's chain.
+        mServer.Run("INSERT INTO GRPriceList (ID, IDFirst, BeginDate, EndDate) VALUES (12, 10, '2020-01-01T00:00:00', '1899-12-30T00:00:00')")
+        mServer.Run("INSERT INTO GRPriceListRel (IDGRPriceList, IDGRArticle, IDGRUnit, Price) VALUES (11, 4, 5, 40), (12, 4, 6, 90)")
+        mServer.Run("INSERT INTO GRArticle (ID, ArticleType) VALUES (4, 'P')")
+        Assert.Equal(40.0, SAFServFunctions.CountCost(mConn, 4, 1, 8))
 
         mConn.SetOption(0, "CostCounting", "CostByStore", 0)
         Assert.Equal(25.0, SAFServFunctions.CountCost(mConn, 3, 1, pResetOptions:=True))
@@ -123,6 +132,12 @@ Public Class TSqlJobsTests
         Assert.Null(SAFServFunctions.CheckUniqueFields(mObject))
         mObject.NextRec()
         Assert.Null(SAFServFunctions.CheckUniqueFields(mObject))
+
+        ' With no DXCode, a duplicate SAFIndex is still reported.
+        mServer.Run("ALTER TABLE GRCompany ADD SAFIndex TEXT DEFAULT ''")
+        mServer.Run("INSERT INTO GRCompany (ID, Code, SAFIndex) VALUES (5, 'E', 'S1'), (6, 'F', 'S1')")
+        mObject = mServer.InitObject("GRCompany", , "ID = 5")
+        Assert.Equal("SAFIndex (S1) - Err_MustBeUnique", SAFServFunctions.CheckUniqueFields(mObject))
     End Sub
 
     <Fact>
@@ -161,6 +176,14 @@ Public Class TSqlJobsTests
         Assert.Equal("IDGRCompany in(3)", SAFServFunctions.GetTableFilter(mConn, "GRContact"))
         Assert.Equal("12", SAFServFunctions.GetTableFilter(mConn, "GRContact", True))
         Assert.Equal("", SAFServFunctions.GetTableFilter(New SAFConnect(mServer, 2), "GRCompany"))
+
+        ' No permitted master row lets no contact pass, and neither does an error.
+        Rights("#.Code = 'Z'")
+        Assert.Equal("IDGRCompany in(NULL)", SAFServFunctions.GetTableFilter(mConn, "GRContact"))
+        Assert.Equal("0", SAFServFunctions.GetTableFilter(mConn, "GRContact", True))
+        Rights("#.NoSuchColumn = 1")
+        Assert.Equal("0", SAFServFunctions.GetTableFilter(mConn, "GRCompany", True))
+        Assert.Equal("1=0", SAFServFunctions.GetTableFilter(mConn, "GRContact"))
 
         Dim bExclusive As Boolean
         Rights("EXCL Code = 'B1'")
