@@ -2,7 +2,6 @@ Option Compare Text
 Option Strict Off
 Option Explicit On
 
-Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.SAFTypeLibNET

@@ -1,17 +1,7 @@
 Option Compare Text
 
-Imports SAFVB6Helper.VB6
-Imports SAFVB6Helper.SysConst
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports Mellaria.SAF.Const
-Imports Mellaria.SAF.Helper
-Imports Mellaria.SAF.TablesConst
-Imports System.Drawing.Printing
-Imports System.Runtime.InteropServices
-Imports System.Security.Cryptography
-Imports System.Drawing.Imaging
-Imports System.Reflection
 
 Partial Public Module SAFServFunctions
 

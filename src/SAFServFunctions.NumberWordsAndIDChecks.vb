@@ -1,9 +1,6 @@
 Option Compare Text
 
-Imports System.Reflection
-
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFVB6Helper
 Imports Mellaria.SAF.SAFParamsTypeLib
 
 Partial Public Module SAFServFunctions
