@@ -16,13 +16,13 @@ Partial Public Module SAFServFunctions
 		
 		Dim ObjType As String = ""
 		Dim ErrText As String = ""
-		Dim codeTarget As String = ""
 		Dim codeSource As String = ""
+		Dim codeTarget As String = ""
 		Dim TargetID As Integer
 		Dim TmpTableName As String = ""
 		Dim ArticleFieldName As String = ""
         Dim StoreFieldName As String = ""
-        Dim objTarget, oTargetObj As ISAFObject
+        Dim objTarget, oArticleObj As ISAFObject
         Dim oParams As ISAFParams
 		
 		With obj
@@ -138,9 +138,8 @@ Partial Public Module SAFServFunctions
                     .SAFConnect.ExecuteSQL("DELETE FROM " & TmpTableName & " WHERE ID" & ObjType & " = " & ObjID)
                 End If
 				
-				' codeSource holds the target record's code. It fills the "into:" part of the log
-				' text.
-				codeSource = objTarget.Field("code")
+				' The target record's code fills the "into:" part of the log text.
+				codeTarget = objTarget.Field("code")
 				objTarget = Nothing
 				
 				.Attributes(ISAFObjectAttributeEnum.coObjRedirect) = TargetID
@@ -153,13 +152,13 @@ Partial Public Module SAFServFunctions
                     'UPD Start 17.10.2019 wrong parameters pass
                     If Not ReplaceOptionLinks(.SAFConnect, ObjType, ObjID, TargetID) Then GoTo ErrorHandler
                     'UPD End 17.10.2019 wrong parameters pass
-                    codeTarget = .Field("code")
+                    codeSource = .Field("code")
 
 					'Delete source object if specified in parameters
 					If Params.ParamsValue("Delete") Then .SAFConnect.ExecuteSQL("DELETE FROM " & ObjType & " WHERE ID=" & ObjID)
 					
 					If .SAFConnect.GetAudit(0, "REGISTER", ObjType, 0, 16) = 16 Then
-						.SAFConnect.WriteLog(LogActionEnum.logEventAggregate, ObjType, ObjID, ObjType & " Aggregated/Deleted (into: " & codeSource & ")", codeTarget)
+						.SAFConnect.WriteLog(LogActionEnum.logEventAggregate, ObjType, ObjID, ObjType & " Aggregated/Deleted (into: " & codeTarget & ")", codeSource)
                     End If
 
                     'Update the currency balance for Articles and Stores
@@ -176,10 +175,10 @@ Partial Public Module SAFServFunctions
                         Else
                             oParams.ParamsValue("Filter") = ""
                         End If
-                        oTargetObj = .SAFConnect.Parent.NewObject("GRArticle")
-                        oTargetObj.Execute("CountCost", oParams)
+                        oArticleObj = .SAFConnect.Parent.NewObject("GRArticle")
+                        oArticleObj.Execute("CountCost", oParams)
                         oParams = Nothing
-                        oTargetObj = Nothing
+                        oArticleObj = Nothing
                     End If
                 End If
 			End If
@@ -234,31 +233,31 @@ exit_:
 
     Function SetTargetFigure(ByVal SourceString As String) As String
 		
-		Dim Len_Renamed As Integer
+		Dim SourceLength As Integer
 		Dim i As Integer
 		Dim CheckSum As Integer
-		Dim CheckDigit_Renamed As Integer
+		Dim CheckDigit As Integer
 		
-		Len_Renamed = Len(SourceString)
+		SourceLength = Len(SourceString)
 		
 		CheckSum = 0
 		' Digits are weighted right to left from the second-last character as 7, 3, 1, repeating.
 		' The last character is replaced. Example: "1234X" gives 4*7+3*3+2*1+1*7=46, so the digit
 		' is 4 and the result is "12344".
-		For i = 1 To Len_Renamed - 1
+		For i = 1 To SourceLength - 1
 			If i Mod 3 = 0 Then
-				CheckSum = CheckSum + Vb6Format(Mid(SourceString, Len_Renamed - i, 1), "0")
+				CheckSum = CheckSum + Vb6Format(Mid(SourceString, SourceLength - i, 1), "0")
 			ElseIf i Mod 3 = 2 Then 
-				CheckSum = CheckSum + 3 * Vb6Format(Mid(SourceString, Len_Renamed - i, 1), "0")
+				CheckSum = CheckSum + 3 * Vb6Format(Mid(SourceString, SourceLength - i, 1), "0")
 			Else
-				CheckSum = CheckSum + 7 * Vb6Format(Mid(SourceString, Len_Renamed - i, 1), "0")
+				CheckSum = CheckSum + 7 * Vb6Format(Mid(SourceString, SourceLength - i, 1), "0")
 			End If
 		Next i
 		
 		' A sum ending in 0 gives 10, and Right keeps "0".
-		CheckDigit_Renamed = 10 - (CheckSum Mod 10)
+		CheckDigit = 10 - (CheckSum Mod 10)
 		
-		SetTargetFigure = Mid(SourceString, 1, Len_Renamed - 1) & Right(CStr(CheckDigit_Renamed), 1)
+		SetTargetFigure = Mid(SourceString, 1, SourceLength - 1) & Right(CStr(CheckDigit), 1)
 		
 	End Function
 	

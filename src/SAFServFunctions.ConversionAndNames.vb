@@ -84,8 +84,8 @@ Partial Public Module SAFServFunctions
         Dim lPos As Integer
         Dim i As Integer
 
-        Dim ArrPct() As String
-        Dim ArrWtch() As String
+        Dim ArrDoubleQuoted() As String
+        Dim ArrSingleQuoted() As String
 
         RetPos = 0
         If pOrigStr.Length = 0 Then
@@ -107,39 +107,39 @@ Partial Public Module SAFServFunctions
             ' Splitting on double quotes makes even-indexed pieces lie outside quotes and
             ' odd-indexed pieces inside them, so a match counts only in an even piece or the last
             ' piece.
-            ArrPct = Split(pOrigStr, """", , CompareMethod.Binary)
-            ArrWtch = Split(pOrigStr, "'", , CompareMethod.Binary)
+            ArrDoubleQuoted = Split(pOrigStr, """", , CompareMethod.Binary)
+            ArrSingleQuoted = Split(pOrigStr, "'", , CompareMethod.Binary)
 
             pStart = 1
 
-            If UBound(ArrPct, 1) > 1 Then
+            If UBound(ArrDoubleQuoted, 1) > 1 Then
 
-                For i = 0 To UBound(ArrPct, 1)
-                    If (lPos >= pStart + i) And (lPos < (pStart + Len(ArrPct(i)) + i)) Then
-                        If ((i Mod 2) = 0) Or (i = UBound(ArrPct, 1)) Then
+                For i = 0 To UBound(ArrDoubleQuoted, 1)
+                    If (lPos >= pStart + i) And (lPos < (pStart + Len(ArrDoubleQuoted(i)) + i)) Then
+                        If ((i Mod 2) = 0) Or (i = UBound(ArrDoubleQuoted, 1)) Then
                             RetPos = lPos
                             Exit For
                         Else
                             ' The match fell inside a quoted piece, so the search restarts just
                             ' past that piece's closing quote.
-                            lPos = InStr(pStart + Len(ArrPct(i)) + i + 1, pOrigStr, pSearch, CompareMethod.Text)
+                            lPos = InStr(pStart + Len(ArrDoubleQuoted(i)) + i + 1, pOrigStr, pSearch, CompareMethod.Text)
                         End If
                     End If
-                    pStart = pStart + Len(ArrPct(i))
+                    pStart = pStart + Len(ArrDoubleQuoted(i))
                 Next i
 
-            ElseIf UBound(ArrWtch, 1) > 1 Then
-                For i = 0 To UBound(ArrWtch, 1)
-                    If (lPos >= pStart) And (lPos < (pStart + Len(ArrWtch(i)))) Then
-                        If ((i Mod 2) = 0) Or (i = UBound(ArrWtch, 1)) Then
+            ElseIf UBound(ArrSingleQuoted, 1) > 1 Then
+                For i = 0 To UBound(ArrSingleQuoted, 1)
+                    If (lPos >= pStart) And (lPos < (pStart + Len(ArrSingleQuoted(i)))) Then
+                        If ((i Mod 2) = 0) Or (i = UBound(ArrSingleQuoted, 1)) Then
                             RetPos = lPos
                             Exit For
                         Else
-                            lPos = InStr(pStart + Len(ArrWtch(i)) + 1, pOrigStr, pSearch, CompareMethod.Text)
+                            lPos = InStr(pStart + Len(ArrSingleQuoted(i)) + 1, pOrigStr, pSearch, CompareMethod.Text)
                         End If
                     End If
                     ' Each piece is followed by one quote character, hence the extra 1.
-                    pStart = pStart + Len(ArrWtch(i)) + 1
+                    pStart = pStart + Len(ArrSingleQuoted(i)) + 1
                 Next i
 
             Else

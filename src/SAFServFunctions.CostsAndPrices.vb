@@ -179,7 +179,7 @@ Partial Public Module SAFServFunctions
                                       Optional ByVal pAltQuantity As Boolean = False) As Double
 
         Dim mSAFObject As ISAFObject
-        Dim mWithStoreCond As String = ""
+        Dim mQuantityPerSet As String = ""
         Dim mQuantityField As String
 
         mQuantityField = If(pAltQuantity, "AltQuantity", "Quantity")
@@ -191,14 +191,14 @@ Partial Public Module SAFServFunctions
 
         If pCountSets Then
             ' A kit quantity of 0 is treated as 1, so the division never divides by zero.
-            mWithStoreCond = "Case When B.Quantity = 0 Then 1 Else B.Quantity End"
+            mQuantityPerSet = "Case When B.Quantity = 0 Then 1 Else B.Quantity End"
 
             ' Each component's stock is divided by the quantity needed per kit, and Min gives
             ' the number of complete kits. Example: 10 on hand at 2 per kit gives 5, and 3 on
             ' hand at 1 per kit gives 3, so the result is 3. A component without a balance row
             ' drops out of the inner join and does not limit the result.
             mSAFObject = pSAFConnect.Parent.InitObject("SELECT Min(X.Quantity) AS Quantity, 0 AS RQuantity, 0 AS PQuantity FROM (" & _
-                                                        "SELECT Sum((A." & mQuantityField & " + A.R" & mQuantityField & If(pCountPreReservations, " + A.P" & mQuantityField, "") & ") / " & mWithStoreCond & ") AS Quantity FROM DCurBalanceStore A " & _
+                                                        "SELECT Sum((A." & mQuantityField & " + A.R" & mQuantityField & If(pCountPreReservations, " + A.P" & mQuantityField, "") & ") / " & mQuantityPerSet & ") AS Quantity FROM DCurBalanceStore A " & _
                                                         "INNER JOIN GRArtCompletionRow B ON A.IDGRArticle = B.IDGRArticle " & _
                                                         "INNER JOIN GRArtCompletion C ON B.IDGRArtCompletion = C.ID " & _
                                                         "WHERE C.IDGRArticle = " & pIDGRArticle & If(pIDDRStore = 0, "", " AND A.IDDRStore = " & pIDDRStore) & _
@@ -257,19 +257,19 @@ L0:
 
         Dim mSAFObject As ISAFObject = Nothing
         Dim mSAFArticle As ISAFObject
-        Dim mSAFObject2 As ISAFObject
-        Dim mSAFObject3 As ISAFObject
+        Dim mSAFCompany As ISAFObject
+        Dim mSAFPriceRows As ISAFObject
         Dim mSAFPriceList As ISAFObject
         Dim mIDGRPriceList As Integer
         Dim mIDGRPriceListOld As Integer
-        Dim mIDGRPriceListC As Boolean
+        Dim mFromPriceListC As Boolean
 
         GetCompanyPrice = 0
 
         ' The default parameter date, and any date before 1900, mean today.
         If Year(pDate) < 1900 Then pDate = Today
 
-        mSAFObject2 = pSAFConnect.Parent.InitObject( _
+        mSAFCompany = pSAFConnect.Parent.InitObject( _
                "SELECT IDGRPriceList, IDGRPriceListC, IDGRCompanyPriceCat " & _
                "FROM GRCompany " & _
                "WHERE ID = " & pIDGRCompany, , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
@@ -280,23 +280,23 @@ L0:
                "WHERE ID = " & pIDGRArticle, , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
 
         ' A non-zero IDGRPriceListC takes priority over every other list.
-        If CInt(mSAFObject2.Field("IDGRPriceListC")) Then
-            mIDGRPriceListC = True
-            mIDGRPriceList = CInt(mSAFObject2.Field("IDGRPriceListC"))
+        If CInt(mSAFCompany.Field("IDGRPriceListC")) Then
+            mFromPriceListC = True
+            mIDGRPriceList = CInt(mSAFCompany.Field("IDGRPriceListC"))
             GoTo L1
         End If
 
 L0:
-        mIDGRPriceListC = False
+        mFromPriceListC = False
         ' Without a company list, the list comes from GRPriceCatRel by article and company
         ' category. If there is no category or no match, the function returns 0.
-        If CInt(mSAFObject2.Field("IDGRPriceList")) = 0 Then
-            If CInt(mSAFObject2.Field("IDGRCompanyPriceCat")) Then
+        If CInt(mSAFCompany.Field("IDGRPriceList")) = 0 Then
+            If CInt(mSAFCompany.Field("IDGRCompanyPriceCat")) Then
                 mSAFObject = pSAFConnect.Parent.InitObject( _
                     "SELECT A.IDGRPriceList " & _
                     "FROM GRPriceCatRel A, GRArticle B " & _
                     "WHERE B.ID = " & pIDGRArticle & " AND B.IDGRArticlePriceCat = A.IDGRArticlePriceCat AND " & _
-                    "A.IDGRCompanyPriceCat = " & mSAFObject2.Field("IDGRCompanyPriceCat"), , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
+                    "A.IDGRCompanyPriceCat = " & mSAFCompany.Field("IDGRCompanyPriceCat"), , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
             End If
             If mSAFObject Is Nothing Then GoTo L6
             If mSAFObject.EOF Then
@@ -305,20 +305,20 @@ L0:
             End If
             mIDGRPriceList = CInt(mSAFObject.Field("IDGRPriceList"))
         Else
-            mIDGRPriceList = CInt(mSAFObject2.Field("IDGRPriceList"))
+            mIDGRPriceList = CInt(mSAFCompany.Field("IDGRPriceList"))
         End If
 
 L1:
-        mSAFObject3 = Nothing
+        mSAFPriceRows = Nothing
         ' The newest BeginDate comes first, so the first row valid on pDate is the most recent
         ' one.
-        mSAFObject3 = pSAFConnect.Parent.InitObject( _
+        mSAFPriceRows = pSAFConnect.Parent.InitObject( _
             "SELECT * " & _
             "FROM GRPriceListRel " & _
             "WHERE IDGRArticle = " & pIDGRArticle & " AND " & _
             "IDGRPriceList = " & mIDGRPriceList & " " & _
             "ORDER BY BeginDate DESC, EndDate")
-        If Not mSAFObject3.EOF Then GoTo L3
+        If Not mSAFPriceRows.EOF Then GoTo L3
 
 L2:
         mSAFPriceList = Nothing
@@ -340,7 +340,7 @@ L2:
         GoTo L4
 
 L3:
-        With mSAFObject3
+        With mSAFPriceRows
             While Not .EOF
                 ' A year before 1900 in EndDate means the row has no end.
                 If CDate(.Field("BeginDate")) <= pDate And (CDate(.Field("EndDate")) >= pDate Or Year(CDate(.Field("EndDate"))) < 1900) Then
@@ -354,7 +354,7 @@ L3:
 L4:
         ' Only reached after moving to the next list, where the previous rows are exhausted,
         ' so the search repeats at L1.
-        If mSAFObject3.EOF Then GoTo L1
+        If mSAFPriceRows.EOF Then GoTo L1
 
 L5:
         mSAFPriceList = Nothing
@@ -368,23 +368,23 @@ L5:
         If mIDGRPriceList <> 0 Then
             ' A price search through the IDGRPriceListC chain that finds nothing falls back
             ' once to the company's regular list or category list.
-            If mSAFObject3.EOF And mIDGRPriceListC Then
-                mIDGRPriceListC = False
+            If mSAFPriceRows.EOF And mFromPriceListC Then
+                mFromPriceListC = False
                 GoTo L0
             End If
             ' No row of the chain is valid on pDate, so there is no price.
-            If mSAFObject3.EOF Then GoTo L6
+            If mSAFPriceRows.EOF Then GoTo L6
 
-            GetCompanyPrice = CDec(mSAFObject3.Field("Price"))
+            GetCompanyPrice = CDec(mSAFPriceRows.Field("Price"))
             ' The category discount is skipped for prices taken from IDGRPriceListC. The
             ' PriceCut is looked up by the list that supplied the row, not by the starting
             ' list.
-            If CInt(mSAFArticle.Field("IDGRArticlePriceCat")) <> 0 And CInt(mSAFObject2.Field("IDGRCompanyPriceCat")) <> 0 And Not mIDGRPriceListC Then
+            If CInt(mSAFArticle.Field("IDGRArticlePriceCat")) <> 0 And CInt(mSAFCompany.Field("IDGRCompanyPriceCat")) <> 0 And Not mFromPriceListC Then
                 mSAFObject = pSAFConnect.Parent.InitObject("SELECT A.PriceCut AS PriceCut " & _
                                                            "FROM GRPriceCatRel A " & _
                                                            "WHERE A.IDGRArticlePriceCat = " & mSAFArticle.Field("IDGRArticlePriceCat") & " AND " & _
-                                                           "A.IDGRCompanyPriceCat = " & mSAFObject2.Field("IDGRCompanyPriceCat") & " AND " & _
-                                                           "A.IDGRPriceList = " & mSAFObject3.Field("IDGRPriceList"), , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
+                                                           "A.IDGRCompanyPriceCat = " & mSAFCompany.Field("IDGRCompanyPriceCat") & " AND " & _
+                                                           "A.IDGRPriceList = " & mSAFPriceRows.Field("IDGRPriceList"), , , , SAFRecordSetType.SAFRecordSetTypeForwardOnly)
                 If Not mSAFObject.EOF Then
                     ' PriceCut is a percentage added to the price, and the result is rounded
                     ' to 2 decimals. Example: 200 with PriceCut -10 gives 180.
@@ -398,7 +398,7 @@ L5:
 
 L6:
         mSAFPriceList = Nothing
-        mSAFObject3 = Nothing
+        mSAFPriceRows = Nothing
     End Function
 
     'Ověří zda k zadanému datu jsou zadané ceníky platné a pokud ne, tak projde 

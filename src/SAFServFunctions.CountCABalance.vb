@@ -12,7 +12,7 @@ Partial Public Module SAFServFunctions
     ''' </summary>
     Public Function CountCABalance(ByVal SAFConnect As ISAFConnect, ByVal IDCRCapitalAssets As Integer, Optional ByVal IDCADocRow As Integer = 0, Optional ByVal DocDate As Date = #12/30/1899#, Optional ByRef BasicCost As Decimal = 0, Optional ByRef BasicCostRef As Decimal = 0, Optional ByRef DepreciatedCost As Decimal = 0, Optional ByRef DepreciatedCostRef As Decimal = 0, Optional ByRef DepreciationRate As Double = 0, Optional ByRef DepreciationAmount As Decimal = 0, Optional ByRef DepreciationAmountRef As Decimal = 0, Optional ByRef Quantity As Double = 0, Optional ByRef IDCALastRegRow As Integer = 0) As Boolean
 
-        Dim rsLastDispatch As ISAFObject
+        Dim rsQuery As ISAFObject
         Dim sSQL As String, sWith As String
         Dim LastDate As Date, NowMonthBegin As Date, NextMonthBegin As Date, BeginOfYearDate As Date
         Dim MinLastDate As Date, MaxLastDate As Date
@@ -39,25 +39,25 @@ Partial Public Module SAFServFunctions
         If DocDate = Date.FromOADate(0) Then
             If IDCADocRow <> 0 Then
                 sSQL = "select docdate from cadocrow" & sWith & " where id=" & IDCADocRow
-                rsLastDispatch = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
-                DocDate = CDate(rsLastDispatch.Field("docdate"))
-                rsLastDispatch = Nothing
+                rsQuery = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
+                DocDate = CDate(rsQuery.Field("docdate"))
+                rsQuery = Nothing
             End If
         End If
         If DocDate = Date.FromOADate(0) Then Exit Function
         'определяем последнюю дату амортизации
         sSQL = "select max(docdate) as amortdate from cadocrow" & sWith & " where docname='CDAmortizing' and docdate<" & SQLDate(DocDate, False, False)
         ' The maximum is taken over all assets, not only this one.
-        rsLastDispatch = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
-        LastDate = CDate(rsLastDispatch.Field("amortdate"))
-        rsLastDispatch = Nothing
+        rsQuery = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
+        LastDate = CDate(rsQuery.Field("amortdate"))
+        rsQuery = Nothing
 
         'begin of year cut
-        rsLastDispatch = SAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin DESC", "", "", "", SAFRecordSetType.dbSnapshot)
+        rsQuery = SAFConnect.Parent.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin DESC", "", "", "", SAFRecordSetType.dbSnapshot)
         ' Walks down the year starts newest first and keeps the last one reached in up to two
         ' steps. With no rows, BeginOfYearDate stays at Date.MinValue and the cut below never
         ' applies.
-        With rsLastDispatch
+        With rsQuery
             If .EOF = False Then
                 .NextRec()
                 If .EOF = False Then
@@ -69,7 +69,7 @@ Partial Public Module SAFServFunctions
                 End If
             End If
         End With
-        rsLastDispatch = Nothing
+        rsQuery = Nothing
 
         ' If the last amortizing predates the year cut, the cut becomes the start, but never later
         ' than DocDate. Everything before it is then folded into the opening row.
@@ -150,7 +150,7 @@ Partial Public Module SAFServFunctions
             End If
         End If
 
-        rsLastDispatch = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
+        rsQuery = SAFConnect.Parent.InitObject(sSQL, "", "", "", SAFRecordSetType.dbSnapshot)
 
         ' Months starting before NowMonthBegin were already charged by the last amortizing, so
         ' they get no new charge when they close.
@@ -158,7 +158,7 @@ Partial Public Module SAFServFunctions
         Begin = True
 
 
-        With rsLastDispatch
+        With rsQuery
             ' An empty result stops at once, leaving all outputs zero and returning True.
             Do Until .EOF And Begin
 
@@ -316,7 +316,7 @@ Partial Public Module SAFServFunctions
             Loop
         End With
 
-        rsLastDispatch = Nothing
+        rsQuery = Nothing
 
         BasicCost = BasicCostSum
         BasicCostRef = BasicCostRefSum

@@ -496,7 +496,7 @@ QueryIDToCode_Err:
 
     Public Function CheckBIC(ByRef BIC As String) As Boolean
         Dim RtnStr As String
-        Dim dummy As String
+        Dim sChar As String
         Dim I As Integer
         CheckBIC = False
         RtnStr = Trim(BIC)
@@ -509,29 +509,29 @@ QueryIDToCode_Err:
         RtnStr = UCase(RtnStr)
 
         For I = 1 To 6
-            dummy = Mid(RtnStr, I, 1)
-            If AscW(dummy) < AscW("A") OrElse AscW(dummy) > AscW("Z") Then
+            sChar = Mid(RtnStr, I, 1)
+            If AscW(sChar) < AscW("A") OrElse AscW(sChar) > AscW("Z") Then
                 Exit Function
             End If
         Next
 
 
-        dummy = Mid(RtnStr, 7, 1)
+        sChar = Mid(RtnStr, 7, 1)
         ' The seventh character may be a letter or a digit from 2 to 9.
-        If (AscW(dummy) < AscW("A") OrElse AscW(dummy) > AscW("Z")) AndAlso (AscW(dummy) < AscW("2") OrElse AscW(dummy) > AscW("9")) Then
+        If (AscW(sChar) < AscW("A") OrElse AscW(sChar) > AscW("Z")) AndAlso (AscW(sChar) < AscW("2") OrElse AscW(sChar) > AscW("9")) Then
             Exit Function
         End If
 
-        dummy = Mid(RtnStr, 8, 1)
+        sChar = Mid(RtnStr, 8, 1)
         ' The eighth character may be a digit or any letter except O.
-        If (AscW(dummy) < AscW("A") OrElse AscW(dummy) > AscW("Z") OrElse dummy = "O") AndAlso (AscW(dummy) < AscW("0") OrElse AscW(dummy) > AscW("9")) Then
+        If (AscW(sChar) < AscW("A") OrElse AscW(sChar) > AscW("Z") OrElse sChar = "O") AndAlso (AscW(sChar) < AscW("0") OrElse AscW(sChar) > AscW("9")) Then
             Exit Function
         End If
 
         If Len(RtnStr) = 11 Then
             For I = 9 To 11
-                dummy = Mid(RtnStr, I, 1)
-                If (AscW(dummy) < AscW("A") OrElse AscW(dummy) > AscW("Z")) AndAlso (AscW(dummy) < AscW("0") OrElse AscW(dummy) > AscW("9")) Then
+                sChar = Mid(RtnStr, I, 1)
+                If (AscW(sChar) < AscW("A") OrElse AscW(sChar) > AscW("Z")) AndAlso (AscW(sChar) < AscW("0") OrElse AscW(sChar) > AscW("9")) Then
                     Exit Function
                 End If
             Next I

@@ -67,32 +67,32 @@ Err_Handler:
     'Converts any valid number to a its written numeric value followed by the currency ISO code which must be passed as parameter
     Public Function VerbalSum(ByVal vToConvert As Object, ByVal ConvLang As String, ByVal CurCode As String, Optional bUpperCase As Boolean = True, Optional sOtherDollar As String = "", Optional sOtherCent As String = "") As String
 
-        Dim Cntr As Integer
-        Dim Cntr2 As Integer
+        Dim iMillions As Integer
+        Dim iThousands As Integer
         Dim iCntr As Decimal
         Dim dTot As Decimal
         Dim dMil As Decimal
         Dim rSum As String = ""
-        Dim sCMC As Decimal
+        Dim dBillions As Decimal
         Dim bMinus As Boolean
         Dim kr As String
         Dim cent As String
-        Dim i1 As String
-        Dim i2 As String
+        Dim krPlural As String
+        Dim centPlural As String
         Dim centNum As String = ""
 
 
         On Error GoTo Err_Handler
-        Cntr = 0
-        Cntr2 = 0
+        iMillions = 0
+        iThousands = 0
         iCntr = 0
         'Calculate the integer portion, round to 2 decimals
 
         dTot = Round(CDec(vToConvert), 2)
         kr = ""
         cent = ""
-        i1 = ""
-        i2 = ""
+        krPlural = ""
+        centPlural = ""
 
 
         ' Unit names switch to English when ENG appears anywhere in ConvLang, but the number words
@@ -102,80 +102,80 @@ Err_Handler:
             If CurCode = "EEK" Then
                 cent = "cent"
                 kr = "kroon"
-                i2 = "cents"
-                i1 = "kroons"
+                centPlural = "cents"
+                krPlural = "kroons"
             ElseIf CurCode = "USD" Then
                 cent = "cent"
                 kr = "dollar"
-                i2 = "cents"
-                i1 = "dollars"
+                centPlural = "cents"
+                krPlural = "dollars"
             ElseIf CurCode = "FIM" Or CurCode = "DEM" Then
                 cent = "penny"
                 kr = "mark"
-                i2 = "pennies"
-                i1 = "marks"
+                centPlural = "pennies"
+                krPlural = "marks"
             ElseIf CurCode = "LVL" Then
                 cent = "santim"
                 kr = "lat"
-                i2 = "santims"
-                i1 = "lats"
+                centPlural = "santims"
+                krPlural = "lats"
             ElseIf CurCode = "LTL" Then
                 cent = "cent"
                 kr = "lit"
-                i2 = "cents"
-                i1 = "lits"
+                centPlural = "cents"
+                krPlural = "lits"
             ElseIf CurCode = "EUR" Then
                 cent = "cent"
                 kr = "euro"
-                i2 = "cents"
-                i1 = "euros"
+                centPlural = "cents"
+                krPlural = "euros"
             Else
                 ' An unknown currency leaves the minor-unit names empty, so the cents are followed
                 ' only by a space.
                 kr = CurCode 'default to ISO code if the currency is unknown
-                i1 = CurCode
+                krPlural = CurCode
             End If
 
         ElseIf UCase(ConvLang) Like "*L?T*" Then
             ' Any language matching *L?T*, such as LAT or LIT, always uses the ISO code as the
             ' unit name for one and many, with no minor-unit name.
             kr = CurCode 'default to ISO code if the currency is unknown
-            i1 = CurCode
+            krPlural = CurCode
 
         Else 'Default to estonian language
             If CurCode = "EEK" Then
                 cent = "sent"
                 kr = "kroon"
-                i2 = "senti"
-                i1 = "krooni"
+                centPlural = "senti"
+                krPlural = "krooni"
             ElseIf CurCode = "USD" Then
                 cent = "sent"
                 kr = "dollar"
-                i2 = "senti"
-                i1 = "dollarit"
+                centPlural = "senti"
+                krPlural = "dollarit"
             ElseIf CurCode = "FIM" Or CurCode = "DEM" Then
                 cent = "penn"
                 kr = "mark"
-                i2 = "penni"
-                i1 = "marka"
+                centPlural = "penni"
+                krPlural = "marka"
             ElseIf CurCode = "LVL" Then
                 cent = "santiim"
                 kr = "latt"
-                i2 = "santiimi"
-                i1 = "latti"
+                centPlural = "santiimi"
+                krPlural = "latti"
             ElseIf CurCode = "LTL" Then
                 cent = "sent"
                 kr = "litt"
-                i2 = "senti"
-                i1 = "litti"
+                centPlural = "senti"
+                krPlural = "litti"
             ElseIf CurCode = "EUR" Then
                 cent = "sent"
                 kr = "euro"
-                i2 = "senti"
-                i1 = "eurot"
+                centPlural = "senti"
+                krPlural = "eurot"
             Else
                 kr = CurCode 'default to ISO code if the currency is unknown
-                i1 = CurCode
+                krPlural = CurCode
             End If
         End If
 
@@ -193,58 +193,58 @@ Err_Handler:
             ' Only the billions count can exceed 999, so it alone may reach the digits branch of
             ' BigIntegerAsText.
             If dMil > 0 Then
-                sCMC = dMil
+                dBillions = dMil
 
                 If ConvLang = "ENG" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(sCMC, "billion ", ConvLang), BigIntegerAsText(sCMC, "billions ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(dBillions, "billion ", ConvLang), BigIntegerAsText(dBillions, "billions ", ConvLang))
                 ElseIf ConvLang = "LAT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(sCMC, "miljards ", ConvLang), BigIntegerAsText(sCMC, "miljardi ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(dBillions, "miljards ", ConvLang), BigIntegerAsText(dBillions, "miljardi ", ConvLang))
                 ElseIf ConvLang = "LIT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(sCMC, "milijardas ", ConvLang), BigIntegerAsText(sCMC, "milijardai ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(dBillions, "milijardas ", ConvLang), BigIntegerAsText(dBillions, "milijardai ", ConvLang))
                 Else
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(sCMC, "miljard ", ConvLang), BigIntegerAsText(sCMC, "miljardit ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(dBillions, "miljard ", ConvLang), BigIntegerAsText(dBillions, "miljardit ", ConvLang))
                 End If
 
             End If
 
             'Calculate by 1 000 000 (the millions - miljonid - milijonas - miljona - milions - Millions)
-            dMil = Int((dTot - (sCMC * 1000000000)) / 1000000)
+            dMil = Int((dTot - (dBillions * 1000000000)) / 1000000)
             ' Each group is cut off by subtracting the ones above it; 1234567.89 gives millions 1,
             ' thousands 234, leftover 567 and cents 89.
             If dMil > 0 Then
-                Cntr = dMil
+                iMillions = dMil
 
                 If ConvLang = "ENG" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr, "million ", ConvLang), BigIntegerAsText(Cntr, "millions ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iMillions, "million ", ConvLang), BigIntegerAsText(iMillions, "millions ", ConvLang))
                 ElseIf ConvLang = "LAT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr, "miljons ", ConvLang), BigIntegerAsText(Cntr, "miljoni ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iMillions, "miljons ", ConvLang), BigIntegerAsText(iMillions, "miljoni ", ConvLang))
                 ElseIf ConvLang = "LIT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr, "milijonas ", ConvLang), BigIntegerAsText(Cntr, "milijonai ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iMillions, "milijonas ", ConvLang), BigIntegerAsText(iMillions, "milijonai ", ConvLang))
                 Else
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr, "miljon ", ConvLang), BigIntegerAsText(Cntr, "miljonit ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iMillions, "miljon ", ConvLang), BigIntegerAsText(iMillions, "miljonit ", ConvLang))
                 End If
             End If
 
             'Calculate by 1 000 (the thousands)
-            dMil = Int((dTot - ((sCMC * 1000000000) + (Cntr * 1000000))) / 1000)
+            dMil = Int((dTot - ((dBillions * 1000000000) + (iMillions * 1000000))) / 1000)
             If dMil > 0 Then
 
-                Cntr2 = dMil
+                iThousands = dMil
 
                 If ConvLang = "ENG" Then
                     ' English and Estonian use the same word for one and many thousands.
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr2, "thousand ", ConvLang), BigIntegerAsText(Cntr2, "thousand ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iThousands, "thousand ", ConvLang), BigIntegerAsText(iThousands, "thousand ", ConvLang))
                 ElseIf ConvLang = "LAT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr2, "tūkstotis ", ConvLang), BigIntegerAsText(Cntr2, "tūkstoši ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iThousands, "tūkstotis ", ConvLang), BigIntegerAsText(iThousands, "tūkstoši ", ConvLang))
                 ElseIf ConvLang = "LIT" Then
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr2, "tūkstantis ", ConvLang), BigIntegerAsText(Cntr2, "tūkstančiai ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iThousands, "tūkstantis ", ConvLang), BigIntegerAsText(iThousands, "tūkstančiai ", ConvLang))
                 Else
-                    rSum = rSum & If(dMil = 1, BigIntegerAsText(Cntr2, "tuhat ", ConvLang), BigIntegerAsText(Cntr2, "tuhat ", ConvLang))
+                    rSum = rSum & If(dMil = 1, BigIntegerAsText(iThousands, "tuhat ", ConvLang), BigIntegerAsText(iThousands, "tuhat ", ConvLang))
                 End If
             End If
 
             'Calculate the leftovers (in integers)
-            dMil = Int(dTot - (sCMC * 1000000000 + Cntr * 1000000 + Cntr2 * 1000))
+            dMil = Int(dTot - (dBillions * 1000000000 + iMillions * 1000000 + iThousands * 1000))
             ' A leftover of zero adds nothing, so 5000 reads as five thousand with no trailing
             ' zero word.
             rSum = rSum & BigIntegerAsText(dMil, "", ConvLang)
@@ -253,7 +253,7 @@ Err_Handler:
         End If
 
         'Calculate the hundredths of the remainder as (portion - int(portion/ 1)*1)*100
-        dMil = (dTot - (sCMC * 1000000000 + Cntr * 1000000 + Cntr2 * 1000) - dMil) * 100
+        dMil = (dTot - (dBillions * 1000000000 + iMillions * 1000000 + iThousands * 1000) - dMil) * 100
 
         ' Cents are 0 to 99 after rounding; a single digit is padded, so 5 cents give "05".
         If dMil > 9 Then
@@ -267,17 +267,17 @@ Err_Handler:
             ' The major unit is singular only when the whole part is exactly 1, the minor unit
             ' only when the cents are 01; uppercasing touches the first character of the number
             ' words, not the minus prefix.
-            rSum = If(bMinus, "minus ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, i1) & " and " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & i2)
+            rSum = If(bMinus, "minus ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, krPlural) & " and " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & centPlural)
         ElseIf ConvLang = "LAT" Then
-            rSum = If(bMinus, "- ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, i1) & " un " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & i2)
+            rSum = If(bMinus, "- ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, krPlural) & " un " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & centPlural)
             ' Only the Latvian and Lithuanian texts go through ChrWConv.
             rSum = ChrWConv(rSum, "LAT")
         ElseIf ConvLang = "LIT" Then
-            rSum = If(bMinus, "- ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, i1) & " ir " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & i2)
+            rSum = If(bMinus, "- ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, krPlural) & " ir " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & centPlural)
             rSum = ChrWConv(rSum, "LIT")
 
         Else
-            rSum = If(bMinus, "miinus ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, i1) & " ja " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & i2)
+            rSum = If(bMinus, "miinus ", "") & If(bUpperCase, UCase(Left(rSum, 1)) & Mid(rSum, 2), rSum) & If(Int(dTot) = 1, kr, krPlural) & " ja " & centNum & If(CDbl(centNum) = 1, " " & cent, " " & centPlural)
         End If
 
         VerbalSum = rSum
@@ -299,11 +299,11 @@ Err_Handler:
     Private Function BigIntegerAsText(ByVal iCntr As Decimal, ByVal sText As String, Optional ByVal ConvLang As String = "") As String
 
         Dim Tmp As String
-        Dim LittleHalf As Decimal
-        Dim MainHalf As Decimal
+        Dim Digit As Decimal
+        Dim Hundreds As Decimal
 
         BigIntegerAsText = ""
-        MainHalf = 0
+        Hundreds = 0
         Tmp = ""
 
         ' Larger counts are written as digits, not words, followed by sText.
@@ -313,73 +313,73 @@ Err_Handler:
         End If
 
         'calculate three digit part (hundreds)
-        LittleHalf = Int(iCntr / 100)
+        Digit = Int(iCntr / 100)
 
-        If LittleHalf > 0 Then
-            ' MainHalf keeps the hundreds digit so the tens and units come from what remains; it
+        If Digit > 0 Then
+            ' Hundreds keeps the hundreds digit so the tens and units come from what remains; it
             ' stays 0 below 100.
-            MainHalf = LittleHalf
+            Hundreds = Digit
             If ConvLang = "ENG" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, " hundred ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, " hundred ", ConvLang)
             ElseIf ConvLang = "LAT" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, " simti ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, " simti ", ConvLang)
             ElseIf ConvLang = "LIT" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, " šimtai ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, " šimtai ", ConvLang)
             Else
-                Tmp = Tmp & IntegerAsText(LittleHalf, "sada ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, "sada ", ConvLang)
             End If
 
         End If
 
         'calculate thens digit part (tens)
-        LittleHalf = Int((iCntr - (MainHalf * 100)) / 10)
+        Digit = Int((iCntr - (Hundreds * 100)) / 10)
 
         ' Tens of 2 to 9 take the tens suffix and then the unit digit, so 45 is built from 4 with
         ' the tens suffix, then 5.
-        If LittleHalf > 1 Then
+        If Digit > 1 Then
 
             If ConvLang = "ENG" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, "ty ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, "ty ", ConvLang)
             ElseIf ConvLang = "LAT" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, "desmit ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, "desmit ", ConvLang)
             ElseIf ConvLang = "LIT" Then
-                Tmp = Tmp & IntegerAsText(LittleHalf, "dešimt ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, "dešimt ", ConvLang)
             Else
-                Tmp = Tmp & IntegerAsText(LittleHalf, "kümmend ", ConvLang)
+                Tmp = Tmp & IntegerAsText(Digit, "kümmend ", ConvLang)
             End If
 
             'calculate last (right-most) digit
-            LittleHalf = (iCntr - (MainHalf * 100)) - (LittleHalf * 10)
-            If LittleHalf > 0 Then Tmp = Tmp & IntegerAsText(LittleHalf, " ", ConvLang)
+            Digit = (iCntr - (Hundreds * 100)) - (Digit * 10)
+            If Digit > 0 Then Tmp = Tmp & IntegerAsText(Digit, " ", ConvLang)
 
         Else
 
             ' A tens digit of 1 builds 11 to 19 from the unit digit and the teens suffix.
-            If LittleHalf > 0 Then 'generate a "teens" number
+            If Digit > 0 Then 'generate a "teens" number
 
-                LittleHalf = (iCntr - (MainHalf * 100)) - (LittleHalf * 10)
+                Digit = (iCntr - (Hundreds * 100)) - (Digit * 10)
 
-                If LittleHalf > 0 Then
+                If Digit > 0 Then
 
                     If ConvLang = "ENG" Then
-                        Tmp = Tmp & IntegerAsText(LittleHalf, "teen ", ConvLang)
+                        Tmp = Tmp & IntegerAsText(Digit, "teen ", ConvLang)
                     ElseIf ConvLang = "LAT" Then
-                        Tmp = Tmp & IntegerAsText(LittleHalf, "padsmit ", ConvLang)
+                        Tmp = Tmp & IntegerAsText(Digit, "padsmit ", ConvLang)
                     ElseIf ConvLang = "LIT" Then
-                        Tmp = Tmp & IntegerAsText(LittleHalf, "olika ", ConvLang)
+                        Tmp = Tmp & IntegerAsText(Digit, "olika ", ConvLang)
                     Else
-                        Tmp = Tmp & IntegerAsText(LittleHalf, "teist ", ConvLang)
+                        Tmp = Tmp & IntegerAsText(Digit, "teist ", ConvLang)
                     End If
 
                 Else
-                    Tmp = Tmp & IntegerAsText(LittleHalf, " ", ConvLang)
+                    Tmp = Tmp & IntegerAsText(Digit, " ", ConvLang)
                 End If
 
             Else
 
                 ' With no tens digit only the unit is spelled; 0 adds nothing, leaving just sText.
-                LittleHalf = (iCntr - (MainHalf * 100)) - (LittleHalf * 10)
-                If LittleHalf > 0 Then Tmp = Tmp & IntegerAsText(LittleHalf, " ", ConvLang)
+                Digit = (iCntr - (Hundreds * 100)) - (Digit * 10)
+                If Digit > 0 Then Tmp = Tmp & IntegerAsText(Digit, " ", ConvLang)
 
             End If
         End If

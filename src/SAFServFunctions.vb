@@ -362,7 +362,7 @@ ErrBack:
         Dim RegisterName As String = ""
         Dim CompName As String = ""
         Dim Command1 As String = ""
-        Dim PeriodstartValue As String = ""
+        Dim CodeFieldName As String = ""
 
         On Error GoTo ErrBack
 
@@ -448,12 +448,12 @@ ErrBack:
                 ' The column copied into Codes comes from the user's report option. It must name
                 ' one of the columns selected above, or the lookup fails and FillCodes returns
                 ' False.
-                PeriodstartValue = CStr(hConn.GetUserOption(hConn.UserID, "Reports", "FillParameters", "Code"))
+                CodeFieldName = CStr(hConn.GetUserOption(hConn.UserID, "Reports", "FillParameters", "Code"))
                 Do Until SearchObj.EOF
                     ' Each code is spliced in before the closing quote: "XCodes=''" becomes
                     ' "XCodes='A1'", then "XCodes='A1, B2'". The "''" check spots the still empty
                     ' value, and quotes inside a code are doubled to keep the SQL literal intact.
-                    Command1 = Left(Command1, Len(Command1) - 1) & If(Right(Command1, 2) = "''", "", ", ") & Replace(CStr(SearchObj.Field(PeriodstartValue)), "'", "''") & "'"
+                    Command1 = Left(Command1, Len(Command1) - 1) & If(Right(Command1, 2) = "''", "", ", ") & Replace(CStr(SearchObj.Field(CodeFieldName)), "'", "''") & "'"
                     SearchObj.NextRec()
                 Loop
                 SearchObj = Nothing
