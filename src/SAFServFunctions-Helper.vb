@@ -71,11 +71,7 @@ Partial Public Module SAFServFunctions
                 aux = aux(keys(I))
             Next
 
-            If TypeOf Value Is String OrElse TypeOf Value Is Array Then
-                aux.Item("") = Value
-            Else
-                aux.Item("") = Value
-            End If
+            aux.Item("") = Value
 
         End Set
     End Property

@@ -347,7 +347,6 @@ Partial Public Module SAFServFunctions
 
         Dim RetVal
         Dim tObject As ISAFObject
-        Dim mObject As ISAFObject
 
         RetVal = Nothing
 
@@ -356,15 +355,12 @@ Partial Public Module SAFServFunctions
         tObject = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS DDate FROM " & BalanceName & " WHERE DocDate<" & _
             SQLDate(DocDate, False, False), "", "", "", SAFRecordSetType.rsReadOnly)
 
-        mObject = tObject
-
-        With mObject
+        With tObject
             If Not .EOF Then
                 RetVal = .Field("DDate")
             End If
         End With
 
-        mObject = Nothing
         tObject = Nothing
         GetBalanceDate = RetVal
         Exit Function
@@ -452,22 +448,18 @@ ComputeWDayserr:
 
     Public Function GetEmployeeID(ByRef mSAFConnect As ISAFConnect) As Integer
         Dim TmpObj As ISAFObject
-        Dim mObj As ISAFObject
 
         ' A user with no matching SAFUser row gets 0.
         GetEmployeeID = 0
 
         TmpObj = mSAFConnect.Parent.InitObject("SELECT IDEREmployee FROM SAFUser WHERE ID=" & CStr(mSAFConnect.UserID), "", "", "", SAFRecordSetType.rsReadOnly)
 
-        mObj = TmpObj
-
-        With mObj
+        With TmpObj
             If Not .EOF Then
                 GetEmployeeID = .Field("IDEREmployee")
             End If
         End With
 
-        mObj = Nothing
         TmpObj = Nothing
 
     End Function

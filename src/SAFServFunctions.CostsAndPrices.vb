@@ -26,12 +26,12 @@ Partial Public Module SAFServFunctions
             m_SAFObject = .NewObject("VBalanceCash")
             m_SAFParams = mSAFConnect.Parent.newISAFParams()
         End With
-        ParamsValue(m_SAFParams, New String() {"Date"}) = DocDate
-        ParamsValue(m_SAFParams, New String() {"IDVRCashDesk"}) = IDVRCashDesk
+        ParamsValue(m_SAFParams, "Date") = DocDate
+        ParamsValue(m_SAFParams, "IDVRCashDesk") = IDVRCashDesk
 
         ' The result stays 0 when GetBalance fails.
         If m_SAFObject.Execute("GetBalance", m_SAFParams, 0) Then
-            CountCashBalance = CDec(ParamsValue(m_SAFParams, New String() {"Balance"}))
+            CountCashBalance = CDec(ParamsValue(m_SAFParams, "Balance"))
         End If
     End Function
 
@@ -408,18 +408,16 @@ L6:
                                         ByVal pIDGRPriceList As Integer) As Integer
 
         Dim mSAFObject As ISAFObject
-        Dim m_Date As Date
         Dim mBeginDate As Date
         Dim mEndDate As Date
 
         'Inicalizace
         '-----------
-        m_Date = pDate
         CheckPriceListDate = 0
 
         'Zkontroluje zda se nalezneme ve zvoleném obdové bez duplikit v datumech
         '-----------------------------------------------------------------------
-        If m_Date > #12/30/1899# AndAlso pIDGRPriceList <> 0 Then
+        If pDate > #12/30/1899# AndAlso pIDGRPriceList <> 0 Then
 
             ' IDFirst links must not form a cycle, or this loop never ends.
             Do
@@ -432,7 +430,7 @@ L6:
 
                         ' The list is valid from BeginDate onward. An EndDate of #12/30/1899#
                         ' means it never ends.
-                        If (m_Date >= mBeginDate) And Not (m_Date > mEndDate AndAlso mEndDate <> #12/30/1899#) Then
+                        If (pDate >= mBeginDate) And Not (pDate > mEndDate AndAlso mEndDate <> #12/30/1899#) Then
                             CheckPriceListDate = pIDGRPriceList
                             Exit Do
                         Else

@@ -347,7 +347,6 @@ L0:
 
     Public Sub CheckIDFields(ByRef SAFObj As ISAFObject)
         Dim sFN As String = ""
-        Dim p As Object 'Parameter
         Dim sIDText As String
         Dim SAFTestObj As ISAFObject
         Dim SAFField As ISAFField
@@ -369,10 +368,9 @@ L0:
         SAFFields = SAFObj.Fields
         For Each SAFField In SAFFields
             sFN = UCase(SAFField.Name)
-            p = SAFField.FType
 
             ' Fields with FType 1000 and the record's own ID field are not checked.
-            If CInt(p) <> 1000 And sFN <> "ID" Then
+            If SAFField.FType <> 1000 And sFN <> "ID" Then
                 If Left(sFN, 2) = "ID" Then
                     If SAFFields.Exists(Mid(sFN, 3)) Then
                         ' A field "IDxxx" paired with a field "xxx" must hold the same ID as

@@ -8,8 +8,6 @@ Imports Mellaria.SAF.VB6Helper
 
 Partial Public Module SAFServFunctions
 
-    Private a As Boolean
-
     Public Function QueryCodeToID(ByVal pField As String, ByVal pCondition As String, ByVal pArgument As String, ByVal pSourceTableOB As ISAFObject, ByVal pQueryLinkTable As String) As String
 
         On Error GoTo QueryCodeToID_Err
@@ -417,7 +415,6 @@ QueryIDToCode_Err:
     ' CEC-18 (InverseIBAN.vb)
     Public Function CheckIBAN(ByVal IBAN As String) As String
         'Is done according to the FORMAL Specifications and according to the Austrian IBAN verification routine
-        Dim CD As String = ""
         Dim ID As Integer
         Dim Formstr As String
         Dim STR As String = ""
@@ -434,7 +431,6 @@ QueryIDToCode_Err:
         End If
 
         Dim RegVal As Boolean
-        RegVal = STR Like "[A-Z][A-Z][0-9][0-9]*"
 
         ' Input that does not start with two letters followed by two digits returns "".
         RegVal = Regex.IsMatch(STR, "^[a-zA-Z]{2}[0-9]{2}", RegexOptions.CultureInvariant)
@@ -490,8 +486,7 @@ QueryIDToCode_Err:
 
         ' The text after position 4 is taken from the original argument, so spaces and letter case
         ' there are kept as given.
-        CD = UCase(Left(IBAN, 2)) & Vb6Format(Chck, "00") & Mid(IBAN, 5)
-        CheckIBAN = CD
+        CheckIBAN = UCase(Left(IBAN, 2)) & Vb6Format(Chck, "00") & Mid(IBAN, 5)
     End Function
 
     Public Function CheckBIC(ByRef BIC As String) As Boolean

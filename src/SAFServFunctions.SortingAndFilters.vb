@@ -350,14 +350,14 @@ Err2:
 6:      End If
 
 7:      UserID = SAFConnect.UserID.ToString()
-8:      rsd = ParamsObject(SAFConnect.Parent.TableInfos, New String() {SAFType})
+8:      rsd = ParamsObject(SAFConnect.Parent.TableInfos, SAFType)
 
 9:      sMasterObject = SAFType
 
-10:     If rsd.Exists("SecCategory") AndAlso Not ParamsValue(rsd, New String() {"SecCategory"}) Is Nothing Then
-11:         lsCategory = CStr(ParamsValue(rsd, New String() {"SecCategory"}))
-12:         If rsd.Exists("SecObject") AndAlso Not ParamsValue(rsd, New String() {"SecObject"}) Is Nothing Then
-13:             sMasterObject = CStr(ParamsValue(rsd, New String() {"SecObject"}))
+10:     If rsd.Exists("SecCategory") AndAlso Not ParamsValue(rsd, "SecCategory") Is Nothing Then
+11:         lsCategory = CStr(ParamsValue(rsd, "SecCategory"))
+12:         If rsd.Exists("SecObject") AndAlso Not ParamsValue(rsd, "SecObject") Is Nothing Then
+13:             sMasterObject = CStr(ParamsValue(rsd, "SecObject"))
 14:             If sMasterObject <> SAFType Then
 15:                 llExistenFilter = True
 16:                 If sMasterObject = "WRPerson" OrElse sMasterObject = "ERPerson" Then
@@ -368,13 +368,13 @@ Err2:
 21:             End If
 22:         End If
 
-23:     ElseIf CBool(ParamsValue(rsd, New String() {"isDocument"})) Then
+23:     ElseIf CBool(ParamsValue(rsd, "isDocument")) Then
 24:         lsCategory = "DOCUMENT"
-25:     ElseIf CBool(ParamsValue(rsd, New String() {"isRegister"})) Then
+25:     ElseIf CBool(ParamsValue(rsd, "isRegister")) Then
 26:         lsCategory = "REGISTER"
-27:     ElseIf CBool(ParamsValue(rsd, New String() {"isReport"})) Then
+27:     ElseIf CBool(ParamsValue(rsd, "isReport")) Then
 28:         lsCategory = "REPORT"
-29:     ElseIf CBool(ParamsValue(rsd, New String() {"CanAdminister"})) Then
+29:     ElseIf CBool(ParamsValue(rsd, "CanAdminister")) Then
 30:         lsCategory = "XTABLES"
 31:     Else
 32:         GoTo Err0
@@ -452,12 +452,12 @@ Err2:
 87:                         rs = SAFConnect.Parent.NewObject(SAFType)
 88:                         rsd = SAFConnect.Parent.newISAFParams()
 
-89:                         ParamsValue(rsd, New String() {"SelectQuery"}) = "<<<23>>>" & lsExpression1
-90:                         ParamsValue(rsd, New String() {"LeftJoin"}) = True
+89:                         ParamsValue(rsd, "SelectQuery") = "<<<23>>>" & lsExpression1
+90:                         ParamsValue(rsd, "LeftJoin") = True
 91:                         lsExpression1 = CStr(rs.Execute("ParseFields", rsd, 0))
 
-92:                         lsFromClause = CStr(ParamsValue(rsd, New String() {"From"}))
-93:                         lsWhereClause = CStr(ParamsValue(rsd, New String() {"Where"}))
+92:                         lsFromClause = CStr(ParamsValue(rsd, "From"))
+93:                         lsWhereClause = CStr(ParamsValue(rsd, "Where"))
 
 94:                         rs = Nothing
 

@@ -69,7 +69,6 @@ Err_Handler:
 
         Dim iMillions As Integer
         Dim iThousands As Integer
-        Dim iCntr As Decimal
         Dim dTot As Decimal
         Dim dMil As Decimal
         Dim rSum As String = ""
@@ -85,7 +84,6 @@ Err_Handler:
         On Error GoTo Err_Handler
         iMillions = 0
         iThousands = 0
-        iCntr = 0
         'Calculate the integer portion, round to 2 decimals
 
         dTot = Round(CDec(vToConvert), 2)
